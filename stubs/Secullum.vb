@@ -1,4 +1,4 @@
-' Stand-in for the libraries Secullum.Comum and Secullum.DBA, over PostgreSQL through Npgsql.
+' Stand-in for the libraries Secullum.Comum and Secullum.DBA, over PostgreSQL.
 Imports Npgsql
 
 Namespace Comum
@@ -27,7 +27,7 @@ Namespace DBA
         End Sub
 
         Public Function CarregaArquivo(caminho As String) As stuCONFIG_BANCO
-            Dim v = IO.File.ReadAllLines(caminho).Where(Function(l) l.Contains("=")).ToDictionary(Function(l) l.Split("="c)(0).Trim(), Function(l) l.Substring(l.IndexOf("="c) + 1).Trim())
+            Dim v = IO.File.ReadAllLines(caminho).Select(Function(l) l.Split({"="c}, 2)).Where(Function(p) p.Length = 2).ToDictionary(Function(p) p(0), Function(p) p(1))
             Return New stuCONFIG_BANCO With {.TipoBancoDados = v("TIPO"), .Servidor = v("SERVIDOR"), .Banco = v("BANCO"), .Usuario = v("USUARIO"), .Senha = v("SENHA")}
         End Function
 
@@ -49,7 +49,7 @@ Namespace DBA
     Public Module Database
         Public Function Cria_Database(sessao As Comum.Sessao) As IDBConnection
             If sessao.TipoBancoDeDados = "PostgreSQL" Then Return New PostgreSQL(sessao.ConexaoBancoDeDados)
-            Throw New NotSupportedException("Banco de dados não suportado: " & sessao.TipoBancoDeDados)
+            Throw New NotSupportedException(sessao.TipoBancoDeDados)
         End Function
     End Module
 
@@ -57,25 +57,22 @@ Namespace DBA
         Implements IDBConnection
 
         Private ReadOnly _conexao As String
-        Private _tabela As String, _insert As Boolean, _cmd As NpgsqlCommand
-        Private _campos, _valores, _where As List(Of String)
+        Private _tabela As String, _insert As Boolean, _cmd As NpgsqlCommand, _campos, _where As List(Of String)
 
         Public Sub New(conexao As String)
             _conexao = conexao
         End Sub
 
-        Private Function Executa(cmd As NpgsqlCommand) As Boolean
+        Private Function Executa(cmd As NpgsqlCommand) As Object
             Using cnx As New NpgsqlConnection(_conexao)
                 cnx.Open()
                 cmd.Connection = cnx
-                Using leitor = cmd.ExecuteReader()
-                    Return leitor.Read()
-                End Using
+                Return cmd.ExecuteScalar()
             End Using
         End Function
 
         Public Function TemRegistros(sql As String, tempoLimite As Integer) As Boolean Implements IDBConnection.TemRegistros
-            Return Executa(New NpgsqlCommand(sql) With {.CommandTimeout = tempoLimite})
+            Return Executa(New NpgsqlCommand(sql) With {.CommandTimeout = tempoLimite}) IsNot Nothing
         End Function
 
         Public Sub Inicia_Update(tabela As String) Implements IDBConnection.Inicia_Update
@@ -87,25 +84,23 @@ Namespace DBA
             _tabela = tabela
             _insert = True
             _cmd = New NpgsqlCommand()
-            _campos = New List(Of String) : _valores = New List(Of String) : _where = New List(Of String)
+            _campos = New List(Of String)
+            _where = New List(Of String)
         End Sub
-
-        Private Function Parametro(valor As Object) As String
-            Return "@" & _cmd.Parameters.AddWithValue("p" & _cmd.Parameters.Count, valor).ParameterName
-        End Function
 
         Public Sub Insere_Campo(campo As String, valor As Object, tipo As TiposCampos) Implements IDBConnection.Insere_Campo
             _campos.Add(campo)
-            _valores.Add(Parametro(valor))
+            _cmd.Parameters.AddWithValue(campo, valor)
         End Sub
 
         Public Sub Insere_Where(campo As String, valor As Object, tipo As TiposCampos, operador As String) Implements IDBConnection.Insere_Where
-            _where.Add(campo & " " & operador & " " & Parametro(valor))
+            _where.Add(campo & " " & operador & " @w" & campo)
+            _cmd.Parameters.AddWithValue("w" & campo, valor)
         End Sub
 
         Public Sub Atualiza() Implements IDBConnection.Atualiza
-            _cmd.CommandText = If(_insert, "INSERT INTO " & _tabela & " (" & String.Join(", ", _campos) & ") VALUES (" & String.Join(", ", _valores) & ")",
-                "UPDATE " & _tabela & " SET " & String.Join(", ", _campos.Select(Function(c, i) c & " = " & _valores(i))) & If(_where.Count > 0, " WHERE " & String.Join(" AND ", _where), ""))
+            _cmd.CommandText = If(_insert, "INSERT INTO " & _tabela & " (" & String.Join(", ", _campos) & ") VALUES (@" & String.Join(", @", _campos) & ")",
+                "UPDATE " & _tabela & " SET " & String.Join(", ", _campos.Select(Function(c) c & " = @" & c)) & If(_where.Count > 0, " WHERE " & String.Join(" AND ", _where), ""))
             Executa(_cmd)
         End Sub
 
